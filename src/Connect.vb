@@ -27,7 +27,7 @@ Public Class Connect
     Public Sub OnBeginShutdown(ByRef custom As System.Array) _
         Implements Extensibility.IDTExtensibility2.OnBeginShutdown
         ' Remove the button so the next start does not find a stale one.
-        MyButton.Delete()
+        If Not MyButton Is Nothing Then MyButton.Delete()
         MyButton = Nothing
     End Sub
 
@@ -52,7 +52,7 @@ Public Class Connect
                     ' Set a unique tag to find the button later even if it is moved or copied
                     .Tag = "Hashcash"
                     ' Hook up an event handler
-                    .OnAction = "!<MyCOMAddin.Connect>"
+                    .OnAction = "!<HashcashForOutlook.Connect>"
                     ' Make sure the button is visible
                     .Visible = True
                 End With
@@ -155,10 +155,10 @@ Public Class Connect
     'I also used this to check leaks in outlook 08...
     Public Sub leakTests()
         Dim d As Long
-        Dim orig_LPhdr As IntPtr = Marshal.StringToCoTaskMemAnsi("ABBA")
+        Dim orig_LPhdr As IntPtr = Marshal.AllocCoTaskMem(IntPtr.Size)
         Dim LPhdr As IntPtr
 
-        d = DateDiff("s", "01/01/1970 00:00:00", Now)
+        d = DateDiff("s", "01/01/1970 00:00:00", Now.ToUniversalTime)
         HashcashMint1(d, 0, "leak_test" + vbNullChar, 3, 0, orig_LPhdr, 0, 0, 0, 1, 0, 0)
         Dim orig_val As IntPtr = Marshal.ReadIntPtr(orig_LPhdr)
         HashcashFree(Marshal.ReadIntPtr(orig_LPhdr))
@@ -220,17 +220,15 @@ Public Class Connect
     End Function
 
     Public Function dll_mint(ByVal strIn As String) As String
-        Dim orig_string As String
         Dim orig_LPhdr As IntPtr
         Dim d As Long
 
-        ' Seconds since 1970, taken from local time.
-        d = DateDiff("s", "01/01/1970 00:00:00", Now)
+        ' Seconds since 1970, taken from UTC.
+        d = DateDiff("s", "01/01/1970 00:00:00", Now.ToUniversalTime)
 
-        orig_string = "ABCD"
-        ' This block is only a slot that the library fills with a pointer to the stamp; its text
-        ' does not matter.
-        orig_LPhdr = Marshal.StringToCoTaskMemAnsi(orig_string)
+        ' This block is only a slot, one pointer wide, that the library fills with a pointer to the
+        ' stamp.
+        orig_LPhdr = Marshal.AllocCoTaskMem(IntPtr.Size)
 
         LPdebug("BEFORE 0: ", orig_LPhdr)
         ' Zero the slot so it starts out null before minting.
@@ -250,6 +248,7 @@ Public Class Connect
             ' empty.
             MsgBox("HashcashForOutlook: Error while producing hashcash stamp.", MsgBoxStyle.OkOnly)
         End If
+        Marshal.FreeCoTaskMem(orig_LPhdr)
 
     End Function
 End Class

@@ -57,6 +57,11 @@ Public Class ConnectTests
         Dim app As New Microsoft.Office.Interop.Outlook.Application
         Load(app).OnBeginShutdown(Nothing)
         Assert.ThrowsAny(Of Exception)(Function() app.ActiveExplorer().CommandBars("Standard").Controls("Hashcash"))
+        ' An add-in that made no button (no explorer at start) shuts down all the same.
+        Dim noExplorer As New HashcashForOutlook.Connect
+        noExplorer.OnConnection(Nothing, Extensibility.ext_ConnectMode.ext_cm_Startup, Nothing, Nothing)
+        noExplorer.OnStartupComplete(Nothing)
+        noExplorer.OnBeginShutdown(Nothing)
     End Sub
 
     <Fact>
