@@ -57,7 +57,7 @@ Public Class ConnectTests
         Dim app As New Microsoft.Office.Interop.Outlook.Application
         Load(app).OnBeginShutdown(Nothing)
         Assert.ThrowsAny(Of Exception)(Function() app.ActiveExplorer().CommandBars("Standard").Controls("Hashcash"))
-        ' An add-in that made no button (no explorer at start) shuts down all the same.
+        ' Where the start could make no button (here, no host to find the bar in), shutdown goes on.
         Dim noExplorer As New HashcashForOutlook.Connect
         noExplorer.OnConnection(Nothing, Extensibility.ext_ConnectMode.ext_cm_Startup, Nothing, Nothing)
         noExplorer.OnStartupComplete(Nothing)
