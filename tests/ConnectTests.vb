@@ -58,10 +58,7 @@ Public Class ConnectTests
         Load(app).OnBeginShutdown(Nothing)
         Assert.ThrowsAny(Of Exception)(Function() app.ActiveExplorer().CommandBars("Standard").Controls("Hashcash"))
         ' Where the start could make no button (here, no host to find the bar in), shutdown goes on.
-        Dim noExplorer As New HashcashForOutlook.Connect
-        noExplorer.OnConnection(Nothing, Extensibility.ext_ConnectMode.ext_cm_Startup, Nothing, Nothing)
-        noExplorer.OnStartupComplete(Nothing)
-        noExplorer.OnBeginShutdown(Nothing)
+        Load(Nothing).OnBeginShutdown(Nothing)
     End Sub
 
     <Fact>
