@@ -15,7 +15,7 @@ Public Class Connect
     ''' Declare passes strings as ANSI. If the DLL is missing, the error comes on the first call.
     ''' </summary>
     Private Declare Function HashcashVersion Lib "hashcash.dll" Alias "hashcash_version" () As String
-    Private Declare Function HashcashMint1 Lib "hashcash.dll" Alias "hashcash_mint" (ByVal time_now As Integer, ByVal time_width As Short, ByVal resource As String, ByVal bits As Short, ByVal anon_period As Integer, ByVal stampPtr As IntPtr, ByVal anon_random As Integer, ByVal tries_taken As Integer, ByVal ext As Integer, ByVal compress As Short, ByVal cb As Integer, ByVal user_arg As Integer) As Short
+    Private Declare Function HashcashMint Lib "hashcash.dll" Alias "hashcash_mint" (ByVal time_now As Integer, ByVal time_width As Short, ByVal resource As String, ByVal bits As Short, ByVal anon_period As Integer, ByVal stampPtr As IntPtr, ByVal anon_random As Integer, ByVal tries_taken As Integer, ByVal ext As Integer, ByVal compress As Short, ByVal cb As Integer, ByVal user_arg As Integer) As Short
     Private Declare Sub HashcashFree Lib "hashcash.dll" Alias "hashcash_free" (ByVal addr As IntPtr)
 
     Dim WithEvents oApp As Outlook.Application
@@ -159,12 +159,12 @@ Public Class Connect
         Dim LPhdr As IntPtr
 
         d = DateDiff("s", "01/01/1970 00:00:00", Now.ToUniversalTime)
-        HashcashMint1(d, 0, "leak_test" + vbNullChar, 3, 0, orig_LPhdr, 0, 0, 0, 1, 0, 0)
+        HashcashMint(d, 0, "leak_test" + vbNullChar, 3, 0, orig_LPhdr, 0, 0, 0, 1, 0, 0)
         Dim orig_val As IntPtr = Marshal.ReadIntPtr(orig_LPhdr)
         HashcashFree(Marshal.ReadIntPtr(orig_LPhdr))
 
         For i As Integer = 1 To 3
-            If HashcashMint1(d, 0, "leak_test" + vbNullChar, 3, 0, orig_LPhdr, 0, 0, 0, 1, 0, 0) > 0 Then
+            If HashcashMint(d, 0, "leak_test" + vbNullChar, 3, 0, orig_LPhdr, 0, 0, 0, 1, 0, 0) > 0 Then
                 LPhdr = Marshal.ReadIntPtr(orig_LPhdr)
                 MsgBox(LPhdr.ToInt64 - orig_val.ToInt64)
                 HashcashFree(Marshal.ReadIntPtr(orig_LPhdr))
@@ -238,7 +238,7 @@ Public Class Connect
 
         ' The resource is NUL-terminated for the native call, and 20 bits of work are asked for. A
         ' result above zero counts as success.
-        If HashcashMint1(d, 0, strIn + vbNullChar, 20, 0, orig_LPhdr, 0, 0, 0, 1, 0, 0) > 0 Then
+        If HashcashMint(d, 0, strIn + vbNullChar, 20, 0, orig_LPhdr, 0, 0, 0, 1, 0, 0) > 0 Then
             LPdebug("AFTER 1: ", orig_LPhdr)
             ' Copy the stamp into a managed string before the native buffer is freed.
             dll_mint = Marshal.PtrToStringAnsi(Marshal.ReadIntPtr(orig_LPhdr))
