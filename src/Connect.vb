@@ -80,7 +80,7 @@ Public Class Connect
         Dim X_HC As String
         Dim mintResult As String
         Dim AlreadyStamped As String
-        Dim SecondMail As Object
+        Dim SafeMail As Object
 
         Item.Save()     '--- required to set .ReceivedByName and .Sender... but marking it as non-modified will trigger Application_ItemSend() again
 
@@ -91,13 +91,13 @@ Public Class Connect
             Try
                 ' If Redemption is missing, Cancel stays False and the message is sent without
                 ' stamps.
-                SecondMail = CreateObject("Redemption.SafeMailItem")
+                SafeMail = CreateObject("Redemption.SafeMailItem")
             Catch
                 MsgBox("HashcashForOutlook: Could not create Redemption.SafeMailItem. Do you have Outlook Redemption installed?", MsgBoxStyle.OkOnly)
                 Exit Sub
             End Try
 
-            SecondMail.Item = Item
+            SafeMail.Item = Item
 
             X_HC = ""
 
@@ -121,11 +121,11 @@ Public Class Connect
 
             ' Named property in the internet-headers property set, so its value is written out as
             ' a header of the sent message.
-            Dim headerPropID = SecondMail.GetIDsFromNames("{00020386-0000-0000-C000-000000000046}", "X-Dummy-Lowercase-Header")
+            Dim headerPropID = SafeMail.GetIDsFromNames("{00020386-0000-0000-C000-000000000046}", "X-Dummy-Lowercase-Header")
             ' The low bits of the tag carry the property type; 30 (0x1E) marks it as an 8-bit
             ' string.
             headerPropID = headerPropID Or 30    ' property type PT_STRING8
-            SecondMail.Fields(headerPropID) = "This is a workaround. Next lines contain headers which outlook " + "won't 'help' converting to lowercase!" + vbCrLf + X_HC
+            SafeMail.Fields(headerPropID) = "This is a workaround. Next lines contain headers which outlook " + "won't 'help' converting to lowercase!" + vbCrLf + X_HC
 
             ' AlreadyStamped is a new local on every call, so this always appends "[stamped]".
             If AlreadyStamped <> "" Then
@@ -135,9 +135,9 @@ Public Class Connect
             End If
 
             ' Using & turns a Nothing subject into an empty string.
-            SecondMail.Subject = "" & SecondMail.Subject & AlreadyStamped
+            SafeMail.Subject = "" & SafeMail.Subject & AlreadyStamped
 
-            SecondMail.Save()
+            SafeMail.Save()
 
         End If
     End Sub
